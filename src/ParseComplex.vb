@@ -811,7 +811,7 @@ Public Class ParseComplex
             Else
                 If start < Len(str) Then
                     'test Second .
-                    If InStr(start + 1, str, ".") Then
+                    If InStr(CInt(start + 1), str, ".") Then
                         Return False
                     End If
                 End If
