@@ -123,7 +123,7 @@ Public Class ParseComplex
         Dim vars As String = "(?<vars>[_a-zA-Z]\w*)+"
         ' Any leftover non-space character becomes an "any" token, which Token rejects with the
         ' error position.
-        Dim any As String = "(?<any>[^\s←\,\.])+|(?<any>\,|\.)+"
+        Dim any As String = "(?<any>[^\s←\,\.\e])+|(?<any>\,|\.)+"
         ' \e matches U+001B, the sentinel appended in Evaluate.
         Dim occendi As String = "(?<end>\e)+"
         ' Alternation order decides token kinds. Mode directives and numbers come first, and
@@ -139,6 +139,7 @@ Public Class ParseComplex
     Public Function Evaluate(vars As Dictionary(Of String, Complex)) As Complex
         Dim c As Complex
         Try
+            Me.vars = vars
             iC = 0
             LP = 0 : RP = 0
             lstPre.Clear() : lstPost.Clear()
@@ -401,6 +402,8 @@ Public Class ParseComplex
                     Dim s As String = String.Format(Msg10.Num(5), ErrorAt(iC))
                     Throw New Exception(s)
                 End If
+                ' A parenthesis never closed is left to Evaluate's LP <> RP check.
+                If m.Value <> ")" Then Exit Try
                 RP += 1
                 Advance()
                 ' A number right after ")" becomes an exponent: "(2)3" is 2^3 = 8. The imaginary
@@ -468,7 +471,7 @@ Public Class ParseComplex
                     Advance()
                 Loop
                 TNum = Token(1)
-                If detail Then DoDetail(iC, iC, TNum)
+                If detail Then DoDetail(iPre, iC - 1, TNum * CDbl(sign))
             ElseIf m.Groups("any").Success Then
                 Throw New Exception(String.Format(Msg10.Num(5), ErrorAt(iC)))
             End If
@@ -496,7 +499,7 @@ Public Class ParseComplex
                                 db = db * i
                             Next
                             TNum = New Complex(db)
-                            If detail Then DoDetail(iPre - 1, iC, TNum)
+                            If detail Then DoDetail(iPre, iC, TNum)
                             Advance()
                         End If
                     End If
@@ -595,13 +598,13 @@ Public Class ParseComplex
         Dim i As Integer
         Try
             For i = 0 To iErr - 1
-                s &= mc1(i).ToString
+                s &= mc(i).ToString
             Next
             ' The failing token is bracketed and the sentinel is left out. Tokens 2, +, # and the
             ' end marker at iErr = 2 give "2+ [ # ] ".
-            s = s & " [ " & mc1(i).ToString & " ] "
-            For i = i + 1 To mc1.Count - 2
-                s &= mc1(i).ToString
+            s = s & " [ " & mc(i).ToString & " ] "
+            For i = i + 1 To mc.Count - 2
+                s &= mc(i).ToString
             Next
         Catch
         End Try
@@ -799,7 +802,7 @@ Public Class ParseComplex
             'Remove Prefix
             str = IIf(str(0) = "&", Mid(str, 3), str)
             'Test for invalid chars
-            If Regex.IsMatch(str, "(?i)" & invalidChars & "(-i)") Then
+            If Regex.IsMatch(str, "(?i)" & invalidChars & "(?-i)") Then
                 Return False
             End If
             'Find separator
