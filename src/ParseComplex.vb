@@ -121,8 +121,8 @@ Public Class ParseComplex
         Dim consts As String = "(?<cnt>e|(?i)pi)" & skip
         'Variables
         Dim vars As String = "(?<vars>[_a-zA-Z]\w*)+"
-        ' Any leftover non-space character becomes an "any" token, which Token rejects with the
-        ' error position.
+        ' Any leftover non-space character but the end sentinel becomes an "any" token, which
+        ' Token rejects with the error position.
         Dim any As String = "(?<any>[^\s←\,\.\e])+|(?<any>\,|\.)+"
         ' \e matches U+001B, the sentinel appended in Evaluate.
         Dim occendi As String = "(?<end>\e)+"
