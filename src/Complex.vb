@@ -62,7 +62,8 @@ Public Class Complex
     End Function
 
     Public Sub opChgSgn()
-        pRe = New Rational(0 - pRe.ToDouble) : pIm = New Rational(0 - pIm.ToDouble)
+        Dim negative As Complex = -Me
+        pRe = negative.pRe : pIm = negative.pIm
     End Sub
 
     Public Shared Operator +(ByVal a As Complex, ByVal b As Complex) As Complex
