@@ -19,7 +19,7 @@ Public Module Globals
     Public vExtendSubstitute() As String = {"&culture\s*(?<cult>[a-z]{2,3}(-[a-z]{2,4})?)", "&detail"}
 
     ''' <summary>
-    ''' The order of every Select Case on it: Initialize reads hexadecimal (0) as the one base with letters.
+    ''' The order of every Select Case on it.
     ''' </summary>
     Public Enum Base
         Hexadecimal

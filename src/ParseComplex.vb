@@ -90,7 +90,7 @@ Public Class ParseComplex
         End If
 
         'Decimal
-        If curBase <> 0 Then
+        If curBase = Base.Decimal Then
             '                                                                                                                     \' quenta in birmano
             '                                                      senza migliaia                                  'con migliaia
             '                                                       ↓          ↓       ↓ decimali punto o virgola    ↓      ↓         ↓       ↓
@@ -436,9 +436,9 @@ Public Class ParseComplex
                     End If
                 End If
                 Advance()
-                ' A number followed by a variable, the imaginary unit or "(" gets an implicit "*":
-                ' "2x" is 2*x and "3(4)" is 12.
-                If m.Groups("vars").Success OrElse InStr(sImg & "(", m.Value) Then
+                ' A number followed by a variable, the imaginary unit, "(" or a function name gets an
+                ' implicit "*": "2x" is 2*x and "3(4)" is 12.
+                If m.Groups("vars").Success OrElse InStr(sImg & "(", m.Value) OrElse m.Groups("fn").Success Then
                     InsertOptor("*")
                 End If
             ElseIf m.Groups("vars").Success Then
@@ -453,7 +453,8 @@ Public Class ParseComplex
                     If detail Then DoDetail(iC, iC, TNum)
                 End If
                 Advance()
-                Exit Try
+                ' A logic operator or factorial after it is read below, as after a number.
+                If Not m.Groups("lop").Success Then Exit Try
             ElseIf m.Groups("cnt").Success Then
                 If m.Value = "e" Then
                     TNum = New Complex(2.7182818284590451) 'Math.E
@@ -462,7 +463,7 @@ Public Class ParseComplex
                 End If
                 If detail Then DoDetail(iC, iC, TNum)
                 Advance()
-                Exit Try
+                If Not m.Groups("lop").Success Then Exit Try
             ElseIf InStr("-+", m.Value) Then
                 ' A run of signs collapses by parity: "--3" leaves sign at +1 and "-+-3" at +1.
                 ' The sign is passed back ByRef and applied by the caller after any powers.
@@ -479,7 +480,9 @@ Public Class ParseComplex
                 Dim mf As Match = m
                 Dim ma As Match = m
                 Advance()
-                TNum = Token()
+                Dim sign1 As Integer = 1
+                TNum = Token(sign1)
+                If sign1 = -1 Then TNum.opChgSgn()
                 TNum = New Complex(EvalFn(mf.Value, TNum))
                 If detail Then DoDetail(iPre, iC - 1, TNum)
             ElseIf m.Groups("lop").Success Then
@@ -488,7 +491,7 @@ Public Class ParseComplex
                         Throw New Exception(String.Format(Msg10.Num(5), ErrorAt(iC)))
                     Else
                         Dim db As Double = TNum.ToDouble
-                        If db <> Math.Floor(db) Then
+                        If db <> Math.Floor(db) OrElse db < 0 Then
                             Throw New Exception(String.Format(Msg10.Num(5), ErrorAt(iC)))
                         Else
                             ' The product runs from db-1 down to 2, starting from db. For 5!, idb
@@ -505,7 +508,7 @@ Public Class ParseComplex
                     End If
                 Else
                     Dim m2 As Match = m
-                    Dim s1 As String = m.Value
+                    Dim s1 As String = LCase(m.Value)
                     Advance()
                     Dim dbT1 As Double
                     ' "not" is unary and uses only the right operand. Every other logic operator
@@ -522,11 +525,12 @@ Public Class ParseComplex
                     Dim dbT2 As Double
                     Dim exp As Integer = 1 'multiplier = 1
                     tN2 = Token(exp)
+                    If exp = -1 Then tN2.opChgSgn()
                     If Not tN2.IsReal Then
                         Throw New ArgumentOutOfRangeException
                     End If
                     dbT2 = tN2.pRe.ToDouble
-                    Select Case m2.Value
+                    Select Case LCase(m2.Value)
                         ' CLng rounds to the nearest even integer before the bit operation, so 2.5
                         ' becomes 2 and 3.5 becomes 4.
                         Case "<<" : TNum = New Complex(CDbl(CLng(dbT1) << CInt(dbT2)))
@@ -621,13 +625,15 @@ Public Class ParseComplex
             fn = LCase(fn)
 
             Negative = False
-            ' The argument is scaled to radians before dispatch: 90 in degree mode and 100 in
-            ' gradian mode both become π/2.
+            ' Only a trig function's argument is scaled to radians before dispatch: 90 in degree
+            ' mode and 100 in gradian mode both become π/2. An inverse's result is scaled back.
+            Dim angle As Complex = Complex.One
             If angleMode = AngleModes.degree Then
-                cjoA *= New Complex(degree2Radians)
+                angle = New Complex(degree2Radians)
             ElseIf angleMode = AngleModes.gradian Then
-                cjoA *= New Complex(centesimal2Rad)
+                angle = New Complex(centesimal2Rad)
             End If
+            If Regex.IsMatch(fn, "^(sin|cos|tan|cot|sec|csc)$") Then cjoA *= angle
             Select Case Len(fn)
                 Case 6
                     Select Case fn
@@ -694,6 +700,7 @@ Public Class ParseComplex
                         Case "re" : RA = New Complex(cjoA.pRe, New Rational(0R))
                     End Select
             End Select
+            If Regex.IsMatch(fn, "^a(sin|cos|tan|cot|sec|csc)$") Then RA /= angle
             If Negative Then Throw New ArgumentOutOfRangeException
         Catch ex As Exception
             ' Every failure resurfaces as a plain Exception that carries only the message.
@@ -789,7 +796,7 @@ Public Class ParseComplex
         Dim start As Long 'Point after the radix point (The starting position to add the decimals)
         Dim ret As Boolean = False
         Dim ns As System.Globalization.NumberStyles
-        Dim signoDecimal As String = CultureInfo.NumberFormat.NumberDecimalSeparator
+        Dim signoDecimal As String = "." 'the number pattern of these bases knows only the dot
         Try
             'nead global var curBase
             Select Case curBase

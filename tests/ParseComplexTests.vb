@@ -37,7 +37,7 @@ Public Class ParseComplexTests
 
     <Fact>
     Public Sub Arithmetic()
-        Check(Nothing, "2+3*4=14", "-2^2=-4", "2^3^2=64", "--3=3", "(2)3=8", "3(4)=12", "2i*3=6i", "(1+2i)*(3+4i)=-5+10i")
+        Check(Nothing, "2+3*4=14", "-2^2=-4", "2^3^2=64", "--3=3", "(2)3=8", "3(4)=12", "2i*3=6i", "(1+2i)*(3+4i)=-5+10i", "2sqrt(9)=6")
     End Sub
 
     <Fact>
@@ -69,12 +69,13 @@ Public Class ParseComplexTests
 
     <Fact>
     Public Sub AngleModesScaleArguments()
-        Check(Nothing, "&deg sin(90)=1", "&grad cos(100)=0", "&rad sin(90)=0.893996663600558")
+        Check(Nothing, "&deg sin(90)=1", "&grad cos(100)=0", "&rad sin(90)=0.893996663600558", "&deg sqrt(4)=2", "&deg asin(1)=90")
     End Sub
 
     <Fact>
     Public Sub NumberBases()
         Check(Nothing, "&h 1A.8=26.5", "&b 101=5", "&o 17=15", "&h 0ff=255", "&d 1,234.5=1234.5")
+        Check(New ParseComplex(New Globalization.CultureInfo("it-IT")), "&o 1.4=1,5")
         Assert.Contains(" [ ff ] ", Failure("&h ff"))
         Assert.Contains(" [ 19 ] ", Failure("&o 19"))
     End Sub
@@ -90,7 +91,7 @@ Public Class ParseComplexTests
     Public Sub ConstantsAndVariables()
         Dim parser As New ParseComplex()
         parser.vars("x") = New Complex(3)
-        Check(parser, "e=2.71828182845905", "pi=3.14159265358979", "2x=6")
+        Check(parser, "e=2.71828182845905", "pi=3.14159265358979", "x!=6", "2x=6")
         Dim d As New Dictionary(Of String, Complex) From {{"x", New Complex(5)}}
         Assert.Equal(10.0, parser.Evaluate(d).ToDouble)
         Assert.Contains(" [ z ] ", Failure("z+1"))
