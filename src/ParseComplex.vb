@@ -79,8 +79,7 @@ Public Class ParseComplex
 
     Private Sub Initialize()
         _signoDecimal = CultureInfo.NumberFormat.NumberDecimalSeparator
-        Dim signoMigliaio As String = CultureInfo.NumberFormat.NumberGroupSeparator
-        Dim sgMig As String = signoMigliaio
+        Dim sgMig As String = CultureInfo.NumberFormat.NumberGroupSeparator
         ' A non-breaking space (160) as the group separator also accepts a plain space. Any other
         ' separator is escaped for the regex.
         If Asc(sgMig) = 160 Then 'numeric white space
@@ -297,7 +296,6 @@ Public Class ParseComplex
         Dim iPre As Integer
         Dim c1 As Complex
         Dim c2 As Complex
-        Dim s As Char
         Dim sign As Integer = 1
         Dim multOptor As Boolean
         Try
@@ -307,7 +305,6 @@ Public Class ParseComplex
             c1 = Token(sign)
             multOptor = False
             Do While InStr("^", m.Value)
-                s = m.Value
                 Advance()
                 Dim exp As Integer = 1
                 TNum = Token(exp)
@@ -429,7 +426,7 @@ Public Class ParseComplex
                     End If
                 Else
                     If TryParseHexDecOctBinBaseNum(m.Value, De) Then
-                        r = New Rational(CDbl(De))
+                        r = New Rational(De)
                         TNum = New Complex(r, New Rational(0R))
                     Else
                         Throw New Exception(String.Format(Msg10.Num(5), ErrorAt(iC)))
@@ -457,9 +454,9 @@ Public Class ParseComplex
                 If Not m.Groups("lop").Success Then Exit Try
             ElseIf m.Groups("cnt").Success Then
                 If m.Value = "e" Then
-                    TNum = New Complex(2.7182818284590451) 'Math.E
+                    TNum = New Complex(Math.E)
                 ElseIf LCase(m.Value) = "pi" Then
-                    TNum = New Complex(3.1415926535897931)  'Math.PI
+                    TNum = New Complex(Math.PI)
                 End If
                 If detail Then DoDetail(iC, iC, TNum)
                 Advance()
@@ -478,12 +475,11 @@ Public Class ParseComplex
             End If
             If m.Groups("fn").Success Then
                 Dim mf As Match = m
-                Dim ma As Match = m
                 Advance()
                 Dim sign1 As Integer = 1
                 TNum = Token(sign1)
                 If sign1 = -1 Then TNum.opChgSgn()
-                TNum = New Complex(EvalFn(mf.Value, TNum))
+                TNum = EvalFn(mf.Value, TNum)
                 If detail Then DoDetail(iPre, iC - 1, TNum)
             ElseIf m.Groups("lop").Success Then
                 If m.Value = "!" Then
@@ -507,7 +503,6 @@ Public Class ParseComplex
                         End If
                     End If
                 Else
-                    Dim m2 As Match = m
                     Dim s1 As String = LCase(m.Value)
                     Advance()
                     Dim dbT1 As Double
@@ -530,7 +525,7 @@ Public Class ParseComplex
                         Throw New ArgumentOutOfRangeException
                     End If
                     dbT2 = tN2.pRe.ToDouble
-                    Select Case LCase(m2.Value)
+                    Select Case s1
                         ' CLng rounds to the nearest even integer before the bit operation, so 2.5
                         ' becomes 2 and 3.5 becomes 4.
                         Case "<<" : TNum = New Complex(CDbl(CLng(dbT1) << CInt(dbT2)))
@@ -746,9 +741,7 @@ Public Class ParseComplex
             If preS = t Then Exit Sub
             If sAdd.Length <> 0 Then
 
-                Dim sVar As String = ""
                 Dim vTmp() As String = Split(sAdd, vbNewLine)
-                ReDim Preserve vTmp(vTmp.Length - 1)
                 For ix As Integer = 0 To vTmp.Length - 1
                     ' Each intermediate line from the complex operation replaces the bracketed
                     ' span. The last line is dropped when it matches the result line.
@@ -795,13 +788,12 @@ Public Class ParseComplex
         Dim radix As Long = 10  'The Radix
         Dim start As Long 'Point after the radix point (The starting position to add the decimals)
         Dim ret As Boolean = False
-        Dim ns As System.Globalization.NumberStyles
         Dim signoDecimal As String = "." 'the number pattern of these bases knows only the dot
         Try
             'nead global var curBase
             Select Case curBase
-                Case Base.Hexadecimal : invalidChars = "[^.0-9abcdef]" : radix = 16 : ns = System.Globalization.NumberStyles.HexNumber
-                Case Base.Decimal : invalidChars = "[^.0-9]" : radix = 10 : ns = Globalization.NumberStyles.Integer
+                Case Base.Hexadecimal : invalidChars = "[^.0-9abcdef]" : radix = 16
+                Case Base.Decimal : invalidChars = "[^.0-9]" : radix = 10
                 Case Base.Octal : invalidChars = "[^.0-7]" : radix = 8
                 Case Base.Binary : invalidChars = "[^.01]" : radix = 2
             End Select
