@@ -1,7 +1,7 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' One test a job of JOBS.md through ParseComplex.Evaluate, then the rules the jobs rest on.
+''' Each use of ParseComplex through Evaluate, then the rules the uses rest on.
 ''' </summary>
 Public Class ParseComplexTests
     Implements IDisposable
